@@ -15,6 +15,7 @@ Public Module CadHost
     Private ReadOnly commands As New Dictionary(Of String, MethodInfo)(StringComparer.OrdinalIgnoreCase)
     Private ReadOnly instances As New Dictionary(Of Type, Object)
     Private target As BlockTableRecord
+    Private currentLayer As String
 
     Public Sub Main()
         Console.OutputEncoding = New UTF8Encoding(False)
@@ -30,6 +31,7 @@ Public Module CadHost
         Next
         Application.SetSystemVariable("USERS1", "")
         target = Db.Item(Of BlockTableRecord)(Db.CurrentSpaceId)
+        currentLayer = "0"
     End Sub
 
     ' Runs the commands read from input against the current drawing until the input ends.
@@ -96,8 +98,6 @@ Public Module CadHost
         target.AppendEntity(ent)
         Out.WriteLine(ent.ObjectId.Handle.ToString("X"))
     End Sub
-
-    Private currentLayer As String = "0"
 
     Private Sub Execute(w As String())
         Select Case w(0).ToLowerInvariant()
