@@ -8,6 +8,22 @@ Namespace Teigha.DatabaseServices
         ForWrite = 1
     End Enum
 
+    Public Enum DxfCode
+        [Operator] = -4
+        Start = 0
+        LayerName = 8
+    End Enum
+
+    Public Structure TypedValue
+        Friend ReadOnly Property TypeCode As Short
+        Friend ReadOnly Property Value As Object
+
+        Public Sub New(typeCode As Integer, value As Object)
+            Me.TypeCode = CShort(typeCode)
+            Me.Value = value
+        End Sub
+    End Structure
+
     Public Structure ObjectId
         Friend ReadOnly Handle As Long
         Public Shared ReadOnly Null As ObjectId

@@ -217,21 +217,3 @@ Namespace HostMgd.EditorInput
         End Function
     End Class
 End Namespace
-
-Namespace Teigha.DatabaseServices
-    Public Enum DxfCode
-        [Operator] = -4
-        Start = 0
-        LayerName = 8
-    End Enum
-
-    Public Structure TypedValue
-        Public ReadOnly Property TypeCode As Short
-        Public ReadOnly Property Value As Object
-
-        Public Sub New(typeCode As Integer, value As Object)
-            Me.TypeCode = CShort(typeCode)
-            Me.Value = value
-        End Sub
-    End Structure
-End Namespace

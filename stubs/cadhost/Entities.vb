@@ -111,8 +111,8 @@ Namespace Teigha.DatabaseServices
 
     Public Class Circle
         Inherits Entity
-        Public Property Center As Point3d
-        Public Property Radius As Double
+        Friend Property Center As Point3d
+        Friend Property Radius As Double
 
         Public Overrides ReadOnly Property Bounds As Extents3d?
             Get
@@ -128,10 +128,10 @@ Namespace Teigha.DatabaseServices
     ' Angles in radians, counter-clockwise from StartAngle to EndAngle.
     Public Class Arc
         Inherits Entity
-        Public Property Center As Point3d
-        Public Property Radius As Double
-        Public Property StartAngle As Double
-        Public Property EndAngle As Double
+        Friend Property Center As Point3d
+        Friend Property Radius As Double
+        Friend Property StartAngle As Double
+        Friend Property EndAngle As Double
 
         Friend Shared Function Covers(startAngle As Double, endAngle As Double, angle As Double) As Boolean
             Dim turn As Double = 2 * Math.PI
@@ -185,13 +185,13 @@ Namespace Teigha.DatabaseServices
 
     Public Class AttributeDefinition
         Inherits DBText
-        Public Property Tag As String
+        Friend Property Tag As String
         Public Property Constant As Boolean
     End Class
 
     Public Class AttributeReference
         Inherits DBText
-        Public Property Tag As String
+        Friend Property Tag As String
 
         ' Takes the definition's tag, text and properties, placed by the reference's transform.
         Public Sub SetAttributeFromBlock(attdef As AttributeDefinition, blockTransform As Matrix3d)
@@ -228,7 +228,7 @@ Namespace Teigha.DatabaseServices
 
     Public Class BlockReference
         Inherits Entity
-        Public Property Position As Point3d
+        Friend Property Position As Point3d
         Friend ReadOnly BlockTableRecord As ObjectId
         Public ReadOnly Property AttributeCollection As AttributeCollection
 

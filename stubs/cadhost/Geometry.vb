@@ -8,7 +8,6 @@ Namespace Teigha.Runtime
     Public Class CommandMethodAttribute
         Inherits Attribute
         Public ReadOnly Property GlobalName As String
-        Public ReadOnly Property Flags As CommandFlags
 
         Public Sub New(globalName As String)
             Me.GlobalName = globalName
@@ -16,7 +15,6 @@ Namespace Teigha.Runtime
 
         Public Sub New(globalName As String, flags As CommandFlags)
             Me.GlobalName = globalName
-            Me.Flags = flags
         End Sub
     End Class
 
@@ -85,9 +83,9 @@ Namespace Teigha.Geometry
     End Structure
 
     Public Structure Vector3d
-        Public ReadOnly Property X As Double
-        Public ReadOnly Property Y As Double
-        Public ReadOnly Property Z As Double
+        Friend ReadOnly Property X As Double
+        Friend ReadOnly Property Y As Double
+        Friend ReadOnly Property Z As Double
 
         Public Sub New(x As Double, y As Double, z As Double)
             Me.X = x
