@@ -1154,9 +1154,10 @@ Public Class CadBlockTools
                         ' FindString matches by prefix, ignoring case, and returns the first item,
                         ' so a typed prefix picks the first block in sorted order.
                         idx = fm2.ListBox1.FindString(bname)
-                        If BlkAry.Length > idx Then
+                        If idx >= 0 And BlkAry.Length > idx Then
                             Dim objid As ObjectId
                             objid = BlkAry(idx).objId
+                            bname = BlkAry(idx).blkName
                             If objid <> ObjectId.Null Then
                                 '原点でBlkを挿入する.
                                 Using acBlkRefInsert As New BlockReference(New Point3d(0, 0, 0), objid)

@@ -37,6 +37,28 @@ Public Class BlockInsertTests
         Assert.Equal({"E BlockReference 0 a1 (0,0)", "  NO = 12"}, List())
     End Sub
 
+    ' Types a name into the box, as a user may instead of picking, and presses the given button.
+    Private Shared Sub Enter(name As String, button As String)
+        Answer(Of Form2)(Sub(f)
+                             Find(Of TextBox)(f, "TextBox1").Text = name
+                             Find(Of Button)(f, button).PerformClick()
+                         End Sub)
+    End Sub
+
+    <Fact>
+    Sub ATypedPrefixInsertsItsBlockAndAnUnknownNameNothing()
+        Draw()
+        Enter("A", "Button2")
+        Run("blkin")
+        Assert.Equal("a1", HostMgd.ApplicationServices.Application.GetSystemVariable("USERS1"))
+        Assert.Equal({"E BlockReference 0 a1 (0,0)", "  NO = 12"}, List())
+        Enter("zz", "Button1")
+        Dim out As String = Run("blkin")
+        Assert.DoesNotContain("error:", out)
+        Assert.DoesNotContain("[queued]", out)
+        Assert.Equal(2, List().Length)
+    End Sub
+
     <Fact>
     Sub CancelInsertsNothing()
         Draw()
