@@ -445,8 +445,10 @@ Public Class CadBlockTools
                         acTypValAr.SetValue(New TypedValue(DxfCode.Operator, "<not"), 1)
                         acTypValAr.SetValue(New TypedValue(DxfCode.LayerName, lockName), 2)
                         acTypValAr.SetValue(New TypedValue(DxfCode.Operator, "not>"), 3)
-                        Dim sset = ed.SelectCrossingWindow(crn1, crn2, _
-                                                New SelectionFilter(acTypValAr)).Value.GetObjectIds()
+                        Dim resp As PromptSelectionResult = ed.SelectCrossingWindow(crn1, crn2, _
+                                                New SelectionFilter(acTypValAr))
+                        If resp.Status <> PromptStatus.OK Then Return ret
+                        Dim sset = resp.Value.GetObjectIds()
                         ed.WriteMessage(vbLf & "SelectCP lines=" & sset.Count.ToString())
                         Dim lt As BlockTable
                         lt = tr.GetObject(db.BlockTableId, OpenMode.ForRead)
@@ -669,6 +671,7 @@ Public Class CadBlockTools
                 acTypValAr.SetValue(New TypedValue(DxfCode.Operator, "not>"), 3)
                 Dim res As PromptSelectionResult = ed.SelectCrossingPolygon(p3d, _
                                             New SelectionFilter(acTypValAr))
+                If res.Status <> PromptStatus.OK Then Exit Sub
                 Dim sset = res.Value.GetObjectIds()
 
                 If sset.Count() > 0 Then
@@ -805,6 +808,7 @@ Public Class CadBlockTools
         Dim resp As PromptSelectionResult
         resp = ed.SelectCrossingWindow(crn1, crn2, _
                                 New SelectionFilter(acTypValAr))
+        If resp.Status <> PromptStatus.OK Then Return ret
         Dim sset = resp.Value.GetObjectIds()
         Dim lt As BlockTable
         lt = tr.GetObject(db.BlockTableId, OpenMode.ForRead)
