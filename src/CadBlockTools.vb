@@ -88,7 +88,7 @@ Public Class CadBlockTools
         Dim doc As Document = Application.DocumentManager.MdiActiveDocument
         Dim db As Database = doc.Database
         Dim ed As Editor = doc.Editor
-        Dim AcDbObjColl As DBObjectCollection = Nothing
+        Dim AcDbObjColl As DBObjectCollection = New DBObjectCollection()
         Using tr As Transaction = db.TransactionManager.StartTransaction()
             Try
                 '非表示でもフリーズでもないレイヤーの名前を取得
