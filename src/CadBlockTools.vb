@@ -510,6 +510,7 @@ Public Class CadBlockTools
                                         ltr.AppendEntity(ln2)
                                         tr.AddNewlyCreatedDBObject(ln2, True)
                                     End If
+                                    ret = True
                                 End If
                             End If
                         Next

@@ -49,7 +49,7 @@ Public Class BlockLineTests
     Sub BlockTrim2TrimsAsBlkCutDoes()
         DrawPin("frozen")
         Run("line 0,0 20,0")
-        CadBlockTools.BlockTrim2(CadHost.IdOf("A"))
+        Assert.True(CadBlockTools.BlockTrim2(CadHost.IdOf("A")))
         Assert.Equal({"A BlockReference 0 PIN (10,0)", "B Line 0 (0,0) (9,0)", "C Line 0 (11,0) (20,0)"}, List())
     End Sub
 
