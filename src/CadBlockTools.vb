@@ -397,11 +397,11 @@ Public Class CadBlockTools
         Dim pts As Point2dCollection = New Point2dCollection()
         Dim ang As Double = GetAngle(p1, p2)
         Dim lng As Double = off * Sqrt(2.0)
-        pts.Add(GetPolar(p1, ang + 2.356194490192345, lng))
+        pts.Add(GetPolar(p1, ang + 135 / 180 * PI, lng))
         pts.Add(GetPolar(p1, ang + 225 / 180 * PI, lng))
         pts.Add(GetPolar(p2, ang - 45 / 180 * PI, lng))
         pts.Add(GetPolar(p2, ang + 45 / 180 * PI, lng))
-        pts.Add(GetPolar(p1, ang + 2.356194490192345, lng))
+        pts.Add(GetPolar(p1, ang + 135 / 180 * PI, lng))
         Return pts
     End Function
     'andes3用角窓用配列設定関数(3d)
@@ -410,11 +410,11 @@ Public Class CadBlockTools
         Dim pts As Point3dCollection = New Point3dCollection()
         Dim ang As Double = GetAngle(p1, p2)
         Dim lng As Double = off * Sqrt(2.0)
-        pts.Add(GetPolar(p1, ang + 2.356194490192345, lng))
+        pts.Add(GetPolar(p1, ang + 135 / 180 * PI, lng))
         pts.Add(GetPolar(p1, ang + 225 / 180 * PI, lng))
         pts.Add(GetPolar(p2, ang - 45 / 180 * PI, lng))
         pts.Add(GetPolar(p2, ang + 45 / 180 * PI, lng))
-        pts.Add(GetPolar(p1, ang + 2.356194490192345, lng))
+        pts.Add(GetPolar(p1, ang + 135 / 180 * PI, lng))
         Return pts
     End Function
 
@@ -1109,7 +1109,7 @@ Public Class CadBlockTools
         Next 'i
     End Sub
 
-    <Teigha.Runtime.CommandMethodAttribute("blkin", CommandFlags.Modal)> _
+    <CommandMethod("blkin", CommandFlags.Modal)> _
     Public Shared Sub BlkIn()
         Dim doc As Document = Application.DocumentManager.MdiActiveDocument
         Dim db As Database = doc.Database
@@ -1147,11 +1147,10 @@ Public Class CadBlockTools
                     For i = 0 To BlkAry.Length - 1
                         fm2.ListBox1.Items.Add(BlkAry(i).blkName)
                     Next 'i
-                    Dim ret As Integer
+                    Dim ret As System.Windows.Forms.DialogResult
                     ret = Application.ShowModalDialog(fm2)
-                    ' 1 and 6 are DialogResult OK and Yes; each leads to a different placement
-                    ' path below.
-                    If ret = 1 Or ret = 6 Then
+                    ' OK and Yes each lead to a different placement path below.
+                    If ret = System.Windows.Forms.DialogResult.OK Or ret = System.Windows.Forms.DialogResult.Yes Then
                         ' ブロックが指定された.
                         Dim bname As String
                         bname = fm2.TextBox1.Text()
@@ -1199,7 +1198,7 @@ Public Class CadBlockTools
                                     ' this command ends, and "L" must then find the inserted
                                     ' reference as the last entity.
                                     tr.Commit()
-                                    If ret = 1 Then
+                                    If ret = System.Windows.Forms.DialogResult.OK Then
                                         'COPYBASE命令を使う
                                         doc.SendStringToExecute("copybase L " & vbCr & "0,0 ", True, False, False)
                                         doc.SendStringToExecute("erase L " & vbCr, True, False, False)
