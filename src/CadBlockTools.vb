@@ -32,16 +32,16 @@ Public Class CadBlockTools
                 Dim lt As LayerTable = CType(tr.GetObject(db.LayerTableId, OpenMode.ForRead), LayerTable)
                 Using lt
                     Dim ltr As LayerTableRecord
-                    Dim sn2 As Integer
+                    Dim sn As Integer
                     Dim objId As ObjectId
-                    sn2 = 0
+                    sn = 0
                     For Each objId In lt
                         ltr = CType(tr.GetObject(objId, OpenMode.ForRead), LayerTableRecord)
                         If Not ((hiddenFlag And ltr.IsHidden) Or (FrozenFlag And ltr.IsFrozen) Or (lockedFlag And ltr.IsLocked)) Then
-                            ' Growing to sn2+1 keeps a spare slot past the newest name.
-                            ReDim Preserve retArray(sn2 + 1)
-                            retArray(sn2) = ltr.Name
-                            sn2 += 1
+                            ' Growing to sn+1 keeps a spare slot past the newest name.
+                            ReDim Preserve retArray(sn + 1)
+                            retArray(sn) = ltr.Name
+                            sn += 1
                         End If
                     Next
                 End Using
@@ -346,10 +346,10 @@ Public Class CadBlockTools
         If Abs(op3.Y - p1.Y) < eps And Abs(op4.Y - p1.Y) < eps Then
             ' p2 is rotated to match op3 and op4; p1 is the rotation base, so it needs no
             ' rotation.
-            Dim op22 As Point3d = RotateBase(p1, p2, -ang)
+            Dim op2 As Point3d = RotateBase(p1, p2, -ang)
             Dim o1 As Point3d = New Point3d(0, 0, 0)
             Dim o2 As Point3d = New Point3d(0, 0, 0)
-            If MaxDist4p(p1, op22, op3, op4, o1, o2) = True Then
+            If MaxDist4p(p1, op2, op3, op4, o1, o2) = True Then
                 If GetDistance(o1, o2) <= lgth + lgth2 Then
                     Return True
                 End If
@@ -450,10 +450,10 @@ Public Class CadBlockTools
                         If resp.Status <> PromptStatus.OK Then Return ret
                         Dim sset = resp.Value.GetObjectIds()
                         ed.WriteMessage(vbLf & "SelectCP lines=" & sset.Count.ToString())
-                        Dim lt As BlockTable
-                        lt = tr.GetObject(db.BlockTableId, OpenMode.ForRead)
-                        Dim ltr As BlockTableRecord
-                        ltr = tr.GetObject(lt(BlockTableRecord.ModelSpace), OpenMode.ForWrite)
+                        Dim bt As BlockTable
+                        bt = tr.GetObject(db.BlockTableId, OpenMode.ForRead)
+                        Dim modelSpace As BlockTableRecord
+                        modelSpace = tr.GetObject(bt(BlockTableRecord.ModelSpace), OpenMode.ForWrite)
                         Dim ob As ObjectId
                         For Each ob In sset
                             Dim onLines As Point3dCollection = New Point3dCollection
@@ -507,7 +507,7 @@ Public Class CadBlockTools
                                             ln1.EndPoint = p2
                                             ln2.StartPoint = p1
                                         End If
-                                        ltr.AppendEntity(ln2)
+                                        modelSpace.AppendEntity(ln2)
                                         tr.AddNewlyCreatedDBObject(ln2, True)
                                     End If
                                     ret = True
@@ -811,10 +811,10 @@ Public Class CadBlockTools
                                 New SelectionFilter(acTypValAr))
         If resp.Status <> PromptStatus.OK Then Return ret
         Dim sset = resp.Value.GetObjectIds()
-        Dim lt As BlockTable
-        lt = tr.GetObject(db.BlockTableId, OpenMode.ForRead)
-        Dim ltr As BlockTableRecord
-        ltr = tr.GetObject(lt(BlockTableRecord.ModelSpace), OpenMode.ForWrite)
+        Dim bt As BlockTable
+        bt = tr.GetObject(db.BlockTableId, OpenMode.ForRead)
+        Dim modelSpace As BlockTableRecord
+        modelSpace = tr.GetObject(bt(BlockTableRecord.ModelSpace), OpenMode.ForWrite)
         Dim ob As ObjectId
         For Each ob In sset
             Dim onLines As Point3dCollection = New Point3dCollection
@@ -873,7 +873,7 @@ Public Class CadBlockTools
                             ln1.EndPoint = p2
                             ln2.StartPoint = p1
                         End If
-                        ltr.AppendEntity(ln2)
+                        modelSpace.AppendEntity(ln2)
                         tr.AddNewlyCreatedDBObject(ln2, True)
                     End If
                     ret = True
@@ -985,14 +985,14 @@ Public Class CadBlockTools
                                 Dim minx As Double, miny As Double
                                 Dim maxx As Double, maxy As Double
                                 RectTxtAry(minx, miny, maxx, maxy)
-                                Dim sortHour As Boolean
+                                Dim sortVertical As Boolean
                                 ' Texts spread wider vertically than horizontally are taken as a
                                 ' column and ordered top to bottom (Y descending); otherwise left
                                 ' to right (X ascending). Without sortFlag sortsw stays 0 and
                                 ' selection order is kept.
-                                sortHour = (maxy - miny) > (maxx - minx)
+                                sortVertical = (maxy - miny) > (maxx - minx)
                                 If sortFlag Then
-                                    If sortHour Then
+                                    If sortVertical Then
                                         sortsw = 2 'Y軸でソート
                                     Else
                                         sortsw = 1 'X軸でソート
@@ -1051,10 +1051,10 @@ Public Class CadBlockTools
                                     Else
                                         incx = TxtAry(m - 1).txtPos.X - TxtAry(m - 2).txtPos.X
                                     End If
-                                    Dim tblRec As BlockTable
-                                    tblRec = TryCast(tr.GetObject(db.BlockTableId, OpenMode.ForWrite), BlockTable)
+                                    Dim bt As BlockTable
+                                    bt = TryCast(tr.GetObject(db.BlockTableId, OpenMode.ForWrite), BlockTable)
                                     Dim model As BlockTableRecord
-                                    model = TryCast(tr.GetObject(tblRec.Item("*Model_Space"), OpenMode.ForWrite), BlockTableRecord)
+                                    model = TryCast(tr.GetObject(bt.Item("*Model_Space"), OpenMode.ForWrite), BlockTableRecord)
                                     Dim org As Teigha.DatabaseServices.DBText
                                     org = tr.GetObject(TxtAry(m - 1).objId, OpenMode.ForWrite)
                                     Dim cnt As Integer
@@ -1075,7 +1075,7 @@ Public Class CadBlockTools
                                         tr.AddNewlyCreatedDBObject(newTxt, True)
                                         cnt += 1
                                     Next
-                                    tblRec.Dispose()
+                                    bt.Dispose()
                                     model.Dispose()
                                 End If
                                 ' Committed only on OK; cancelling leaves every text untouched
@@ -1125,9 +1125,9 @@ Public Class CadBlockTools
                 Do While elem.MoveNext()
                     btrId = elem.Current
                     Dim btr As BlockTableRecord = tr.GetObject(btrId, OpenMode.ForRead, False)
-                    Dim tmstr2 As String = Left(btr.Name, 1)
+                    Dim firstChar As String = Left(btr.Name, 1)
                     ' Block names starting with "*", "_" or "$" are left out of the list.
-                    If tmstr2 <> "*" And tmstr2 <> "_" And tmstr2 <> "$" Then
+                    If firstChar <> "*" And firstChar <> "_" And firstChar <> "$" Then
                         sn += 1
                         ' Each run regrows the array from one element, so it ends with exactly sn
                         ' entries whatever a previous run left.
@@ -1170,10 +1170,10 @@ Public Class CadBlockTools
                                     modelSpace.AppendEntity(acBlkRefInsert)
                                     tr.AddNewlyCreatedDBObject(acBlkRefInsert, True)
                                     ' アトリビュートがあればそのコピーをBlockReferenceに加える.
-                                    Dim anon As BlockTableRecord
-                                    anon = tr.GetObject(bt(bname), OpenMode.ForWrite)
-                                    If anon.HasAttributeDefinitions Then
-                                        For Each objid In anon
+                                    Dim blkDef As BlockTableRecord
+                                    blkDef = tr.GetObject(bt(bname), OpenMode.ForWrite)
+                                    If blkDef.HasAttributeDefinitions Then
+                                        For Each objid In blkDef
                                             Dim dbob As DBObject = tr.GetObject(objid, OpenMode.ForRead)
                                             If TypeOf dbob Is AttributeDefinition Then
                                                 Dim attdef As AttributeDefinition
