@@ -28,7 +28,6 @@ Public Class CadBlockTools
         Dim retArray(0) As String
         Using tr
             Try
-                retArray = New String(0) {}
                 Dim lt As LayerTable = CType(tr.GetObject(db.LayerTableId, OpenMode.ForRead), LayerTable)
                 Using lt
                     Dim ltr As LayerTableRecord
@@ -101,7 +100,6 @@ Public Class CadBlockTools
                     Dim objColl As DBObjectCollection = New DBObjectCollection()
                     blkRef.Explode(objColl)
                     Dim sn As Integer = 0
-                    AcDbObjColl = New DBObjectCollection()
                     Dim ext As Extents3d
                     For Each obj As Object In objColl
                         'エンティティ変換して表示されているレイヤーなら
@@ -366,10 +364,8 @@ Public Class CadBlockTools
                           ByRef p0 As Point2d, ByRef rad As Double, ByRef st As Double, ByRef ed As Double)
         Dim tan4 As Double = Atan(bulge)
         Dim dlt As Double = tan4 * 4
-        Dim lPr As Double
         Dim lgt As Double = GetDistance(p1, p2) / 2 / Sin(dlt / 2)
-        lPr = Abs(lgt)
-        rad = lPr
+        rad = Abs(lgt)
         Dim dldx As Double = (PI / 2 - dlt / 2)
         p0 = GetPolar(p1, dldx + GetAngle(p1, p2), lgt)
         If bulge < 0.0 Then
@@ -953,7 +949,7 @@ Public Class CadBlockTools
                             edform.Text = "NTED-N : TEXT 一括編集(選択順=追加不可）"
                         End If
                         ReDim TxtAry(sset.Count - 1)
-                        Dim i As Integer, j As Integer
+                        Dim i As Integer
                         i = 0
                         Dim ob As SelectedObject
                         Dim txt As DBText
