@@ -1,7 +1,7 @@
 Imports System.Math
 Imports Teigha.Geometry
 
-' The public geometry calls (jobs 10 to 13).
+' The public geometry calls.
 Public Class GeometryTests
     Private Shared Sub Near(expected As Point3d, actual As Point3d)
         Assert.True(expected.DistanceTo(actual) < 0.000001, $"expected ({expected.X},{expected.Y}), got ({actual.X},{actual.Y})")
